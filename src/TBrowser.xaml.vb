@@ -10,8 +10,8 @@ Partial Public Class TBrowser
 	Inherits UserControl
 
 	''' <summary>
-	''' Changes to this property call OnLocationUrlChanged, but the page is loaded from the data
-	''' context's PropertyChanged and from Loaded.
+	''' Changes to this property call OnLocationUrlChanged, which loads the page once the control is
+	''' loaded; it is loaded on Loaded too, and when the data context raises "LocationUrl".
 	''' </summary>
 	Public Shared ReadOnly LocationUrlProperty As DependencyProperty = DependencyProperty.Register(PName.LocationUrlProperty, GetType(String), GetType(TBrowser), New PropertyMetadata(New PropertyChangedCallback(AddressOf OnLocationUrlChanged)))
 	Public Property LocationUrl() As String
@@ -28,7 +28,7 @@ Partial Public Class TBrowser
 	End Sub
 
 	Protected Overridable Sub OnLocationUrlChanged(ByVal e As DependencyPropertyChangedEventArgs)
-
+		If Me.IsLoaded Then Browser.NavigateToString(CStr(e.NewValue))
 	End Sub
 
 	Private WithEvents _htmlDoc As HTMLDocument
@@ -105,6 +105,13 @@ Partial Public Class TBrowser
 				Dim Add As Object = obj.GetType().InvokeMember("Silent", BindingFlags.SetProperty, Nothing, obj, New Object() {WB_FIXED})
 			End If
 		End If
+	End Sub
+
+	''' <summary>
+	''' A loaded page may change whether the browser can go back or forward.
+	''' </summary>
+	Private Sub wb_LoadCompleted(sender As Object, e As NavigationEventArgs)
+		System.Windows.Input.CommandManager.InvalidateRequerySuggested()
 	End Sub
 
 	Private Sub GoForward()

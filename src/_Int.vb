@@ -1,5 +1,9 @@
 Public Class Application
 
+    ''' <summary>The running Application.</summary>
+    Public Shared Function GetInstance() As Application
+        Return DirectCast(Current, Application)
+    End Function
 End Class
 
 Public Module StartModule

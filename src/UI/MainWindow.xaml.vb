@@ -54,7 +54,8 @@ Namespace UI
 
         Private Sub MainWindow_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
             Me.LoadStartModule(StartModule.Core)
-            Dim result As IAsyncResult = _LoadSubsAction.BeginInvoke(AddressOf _loadApplicationConfiguration, Nothing)
+            Me.UpdateTitle()
+            Dim result As IAsyncResult = System.Threading.Tasks.Task.Run(_LoadSubsAction).ContinueWith(Sub(t) _loadApplicationConfiguration())
 
         End Sub
 
@@ -117,7 +118,7 @@ Namespace UI
         End Sub
 
         Private Sub btnMini_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnMini.Click
-            Me.WindowState = Windows.WindowState.Minimized
+            Me.WindowState = System.Windows.WindowState.Minimized
         End Sub
 
 #Region "Commands"

@@ -26,6 +26,14 @@ Namespace UI
             _sectionTask = New TXTask(Of Object, SectionList)(AddressOf OnSectionsStarting, AddressOf LoadSections, AddressOf OnSectionsLoaded, AddressOf OnSectionsFailed) With {.Owner = Owner}
 
             _rssTask = New TXTask(Of Object, RssList)(AddressOf OnRssStarting, AddressOf LoadRss, AddressOf OnRssLoaded, AddressOf OnRssFailed) With {.Owner = Owner}
+
+            Dim service = StartModule.Core.GetService(StartModule.Core)
+            _getRssList = AddressOf service.GetRssList
+            _getSectionList = AddressOf service.GetSectionList
+        End Sub
+
+        Public Overrides Sub Load(model As Object)
+            _sectionTask.Execute()
         End Sub
 
         ''' <summary>

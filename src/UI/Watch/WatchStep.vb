@@ -13,6 +13,15 @@ Namespace UI.Watch
         Private _watchTask As TXTask(Of Object, RouteSearchWatch())
         Private _searchTask As TXTask(Of Object, RouteSearchWatch())
 
+        Public Sub New()
+            _watchTask = New TXTask(Of Object, RouteSearchWatch())(AddressOf OnQueryStarting, AddressOf LoadQuery, AddressOf OnQueryCompleted, AddressOf OnQueryFailed) With {.Owner = Owner}
+            _searchTask = New TXTask(Of Object, RouteSearchWatch())(AddressOf OnCityQueryStarting, AddressOf LoadQueryByCity, AddressOf OnCityQueryCompleted, AddressOf OnCityQueryFailed) With {.Owner = Owner}
+
+            AllWatchCommand = New TXCommand("All watches", AddressOf LocalSearch)
+            CityWatchCommand = New TXCommand("City watches", AddressOf WhatWhere)
+            GotoCommand = New TXCommand("Search flights", AddressOf MapSearch)
+        End Sub
+
         Public Overrides Sub Load(model As Object)
             ' Only the first Load runs the query. Later calls keep the current list, and Reload
             ' forces a refresh.
