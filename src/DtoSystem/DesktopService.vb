@@ -34,11 +34,11 @@ Namespace Global.Normelia.A2.DtoSystem
         End Property
 
         Public Sub OpenSession()
-            serverSession = JsonSerializer.Deserialize(Of ServerSession)(_http.GetStringAsync("session").GetAwaiter().GetResult(), JsonOptions)
+            serverSession = Fetch(Of ServerSession)("session")
         End Sub
 
         Public Function GetFileInfo(wkrInfo As WkrInfo, session As ServerSession) As AppFileInfo
-            Return GetJson(Of AppFileInfo)(session, "package")
+            Return Fetch(Of AppFileInfo)(Url(session, "package"))
         End Function
 
         ''' <summary>count bytes of the package from offset; the server refuses a range past its end.</summary>
@@ -79,11 +79,11 @@ Namespace Global.Normelia.A2.DtoSystem
         End Function
 
         Friend Function GetJson(Of T)(path As String, ParamArray query As Object()) As T
-            Return GetJson(Of T)(serverSession, path, query)
+            Return Fetch(Of T)(Url(serverSession, path, query))
         End Function
 
-        Private Function GetJson(Of T)(session As ServerSession, path As String, ParamArray query As Object()) As T
-            Return JsonSerializer.Deserialize(Of T)(_http.GetStringAsync(Url(session, path, query)).GetAwaiter().GetResult(), JsonOptions)
+        Private Function Fetch(Of T)(url As String) As T
+            Return JsonSerializer.Deserialize(Of T)(_http.GetStringAsync(url).GetAwaiter().GetResult(), JsonOptions)
         End Function
 
         ''' <summary>The path with the session and each name/value pair of query.</summary>
