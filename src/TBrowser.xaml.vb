@@ -10,8 +10,9 @@ Partial Public Class TBrowser
 	Inherits UserControl
 
 	''' <summary>
-	''' Changes to this property call OnLocationUrlChanged, which loads the page once the control is
-	''' loaded; it is loaded on Loaded too, and when the data context raises "LocationUrl".
+	''' Changes to this property call OnLocationUrlChanged, which navigates to the URL once the
+	''' control is loaded; it navigates on Loaded too, and when the data context raises "LocationUrl".
+	''' With no URL the page shown stays.
 	''' </summary>
 	Public Shared ReadOnly LocationUrlProperty As DependencyProperty = DependencyProperty.Register(PName.LocationUrlProperty, GetType(String), GetType(TBrowser), New PropertyMetadata(New PropertyChangedCallback(AddressOf OnLocationUrlChanged)))
 	Public Property LocationUrl() As String
@@ -28,7 +29,7 @@ Partial Public Class TBrowser
 	End Sub
 
 	Protected Overridable Sub OnLocationUrlChanged(ByVal e As DependencyPropertyChangedEventArgs)
-		If Me.IsLoaded Then Browser.NavigateToString(CStr(e.NewValue))
+		If Me.IsLoaded AndAlso Not String.IsNullOrEmpty(CStr(e.NewValue)) Then Browser.Navigate(CStr(e.NewValue))
 	End Sub
 
 	Private WithEvents _htmlDoc As HTMLDocument
@@ -77,8 +78,8 @@ Partial Public Class TBrowser
 	''' property, not from the sender.
 	''' </summary>
 	Private Sub _PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-		If String.Equals(e.PropertyName, "LocationUrl", StringComparison.Ordinal) Then
-			Browser.NavigateToString(Me.LocationUrl)
+		If String.Equals(e.PropertyName, "LocationUrl", StringComparison.Ordinal) AndAlso Not String.IsNullOrEmpty(Me.LocationUrl) Then
+			Browser.Navigate(Me.LocationUrl)
 		End If
 	End Sub
 
@@ -87,7 +88,7 @@ Partial Public Class TBrowser
 	''' the tree.
 	''' </summary>
 	Private Sub TBrowser_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
-		Browser.NavigateToString(Me.LocationUrl)
+		If Not String.IsNullOrEmpty(Me.LocationUrl) Then Browser.Navigate(Me.LocationUrl)
 	End Sub
 
 	Private Sub wb_Navigating(sender As Object, e As System.Windows.Navigation.NavigatingCancelEventArgs) Handles Browser.Navigating

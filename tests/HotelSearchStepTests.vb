@@ -21,6 +21,6 @@ Public Class HotelSearchStepTests
         Assert.Equal(PName.FCaptions, hotel.Url)
 
         Assert.Equal(4, raised.Where(Function(name) name = PName.Url).Count())
-        Assert.All({PName.FCaptions, PName.HotelNameSearchUrl, PName.BrowseByCountryUrl}, Sub(page) Assert.StartsWith("<html>", page))
+        Assert.All({PName.FCaptions, PName.HotelNameSearchUrl, PName.BrowseByCountryUrl}, Sub(page) Assert.True(Uri.IsWellFormedUriString(page, UriKind.Absolute)))
     End Sub
 End Class

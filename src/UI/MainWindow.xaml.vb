@@ -76,17 +76,17 @@ Namespace UI
 
             If Not IsNothing(Me.GetCore.user_location_name) Then
                 If Not IsNothing(GetCore.user_subscription_expired_at) Then
-                    str.Append("&nbsp&nbsp&nbsp&nbsp")
+                    str.Append("    ")
                 End If
 
                 str.Append(Me.GetCore.user_location_name)
             End If
 
             If GetCore().IsTrial Then
-                str.Append("&nbsp&nbsp&nbsp&nbsp")
+                str.Append("    ")
                 str.Append("TRIAL")
                 str.Append(Me.GetCore.locale.CheckinDate.ToString("dd/MM/yyyy"))
-                str.Append("&nbsp")
+                str.Append(" ")
             End If
 
             Me.Dispatcher.BeginInvoke(Sub(value As String) Me.UpdateTitle(value), New Object() {str.ToString})
@@ -203,7 +203,7 @@ Namespace UI
                             If r = 0 Then
                                 Dim path As String = String.Format("{0}{1}.zip", service.WkrPath, info.attributes.PackageId)
                                 If IsInsideFolder(service.WkrPath, path) Then
-                                    Using stream As System.IO.FileStream = New System.IO.FileStream(path, System.IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite)
+                                    Using stream As System.IO.FileStream = New System.IO.FileStream(path, System.IO.FileMode.Create, IO.FileAccess.ReadWrite)
                                         stream.Write(data, 0, data.Length)
                                         stream.Close()
                                     End Using
