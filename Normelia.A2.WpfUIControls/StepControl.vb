@@ -6,11 +6,11 @@ Imports System.Windows.Controls
 ''' Holds the workspace's steps, one tab a step, and shows the current one; the view of a step
 ''' is the DataTemplate for its type.
 ''' </summary>
-Public Class StepConrtol
+Public Class StepControl
     Inherits TabControl
     Implements IStepHost
 
-    Public Shared ReadOnly IsBusyProperty As DependencyProperty = DependencyProperty.Register("IsBusy", GetType(Boolean), GetType(StepConrtol))
+    Public Shared ReadOnly IsBusyProperty As DependencyProperty = DependencyProperty.Register("IsBusy", GetType(Boolean), GetType(StepControl))
 
     Public Sub New()
         ItemsSource = Steps
