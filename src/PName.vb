@@ -9,7 +9,7 @@ Public NotInheritable Class PName
     Public Const HotelHome As String = "Hotels"
     Public Const HotelNameSearch As String = "Search by name"
     Public Const BrowseByCountry As String = "Browse by country"
-    Public Const FCaptions As String = "http://hotels.example/"
+    Public Const HotelHomeUrl As String = "http://hotels.example/"
     Public Const HotelNameSearchUrl As String = "http://hotels.example/search"
     Public Const BrowseByCountryUrl As String = "http://hotels.example/countries"
 End Class

@@ -9,7 +9,7 @@ Public Class HotelSearchStepTests
         AddHandler hotel.PropertyChanged, Sub(sender As Object, e As PropertyChangedEventArgs) raised.Add(e.PropertyName)
 
         hotel.Load(Nothing)
-        Assert.Equal(PName.FCaptions, hotel.Url)
+        Assert.Equal(PName.HotelHomeUrl, hotel.Url)
 
         hotel.HotelNameSearchCommand.Execute(Nothing)
         hotel.Load(Nothing)
@@ -18,9 +18,9 @@ Public Class HotelSearchStepTests
         hotel.BrowseByCountryCommand.Execute(Nothing)
         Assert.Equal(PName.BrowseByCountryUrl, hotel.Url)
         hotel.HotelHomeCommand.Execute(Nothing)
-        Assert.Equal(PName.FCaptions, hotel.Url)
+        Assert.Equal(PName.HotelHomeUrl, hotel.Url)
 
         Assert.Equal(4, raised.Where(Function(name) name = PName.Url).Count())
-        Assert.All({PName.FCaptions, PName.HotelNameSearchUrl, PName.BrowseByCountryUrl}, Sub(page) Assert.True(Uri.IsWellFormedUriString(page, UriKind.Absolute)))
+        Assert.All({PName.HotelHomeUrl, PName.HotelNameSearchUrl, PName.BrowseByCountryUrl}, Sub(page) Assert.True(Uri.IsWellFormedUriString(page, UriKind.Absolute)))
     End Sub
 End Class

@@ -37,7 +37,7 @@ Public Class StepWorkspaceTests
 
         workspace.PreloadModule("Hotel")
         Dim hotel = Assert.IsType(Of HotelSearchStep)(host.Steps.Single())
-        Assert.Equal(PName.FCaptions, hotel.Url)
+        Assert.Equal(PName.HotelHomeUrl, hotel.Url)
         Assert.Empty(host.Navigations)
 
         workspace.OpenModule("Tpi")

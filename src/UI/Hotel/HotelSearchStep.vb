@@ -5,7 +5,7 @@ Namespace UI.Hotel
 Public Class HotelSearchStep
 	Inherits TXListStepItem
 
-	Private _load As Boolean
+	Private _isLoaded As Boolean
 	Private _url As String
 
 	Public Sub New()
@@ -21,9 +21,9 @@ Public Class HotelSearchStep
 	Public Overrides Sub Load(ByVal model As Object)
 		' Only the first Load sets the home page. Later Loads keep the page last chosen but still
 		' rebuild StepModel.
-		If Not Me._load Then
-			Me._load = True
-			Me.Url = PName.FCaptions
+		If Not Me._isLoaded Then
+			Me._isLoaded = True
+			Me.Url = PName.HotelHomeUrl
 		End If
 		Me.StepModel = Me.CreateModel()
 	End Sub
@@ -44,7 +44,7 @@ Public Class HotelSearchStep
 	Public Property BrowseByCountryCommand As TXCommand
 
 	Private Sub ShowHotelHome()
-		Me.Url = PName.FCaptions
+		Me.Url = PName.HotelHomeUrl
 	End Sub
 
 	Private Sub ShowHotelNameSearch()
