@@ -62,7 +62,7 @@ Namespace Global.Normelia.A2.DtoSystem
             Return New WatchViewModel(model)
         End Function
 
-        Public Sub dispose()
+        Public Sub Dispose()
             _service?.Dispose()
         End Sub
     End Class

@@ -48,7 +48,7 @@ Namespace UI
 
         Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
             If Me.GetCore IsNot Nothing Then
-                Me.GetCore.dispose()
+                Me.GetCore.Dispose()
             End If
         End Sub
 
@@ -162,7 +162,7 @@ Namespace UI
             _task.UISyncContext = Me.Dispatcher
         End Sub
 
-        Private Sub MainWindow_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        Private Sub SplashWindow_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
             Me._task.StartAsync()
         End Sub
 
@@ -260,7 +260,7 @@ Namespace UI
         End Sub
 
 
-        Private Sub MainWindow_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseLeftButtonDown
+        Private Sub SplashWindow_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles Me.MouseLeftButtonDown
             Me.DragMove()
         End Sub
 
