@@ -96,14 +96,13 @@ Partial Public Class TBrowser
 		'any exposed properties, but the ActiveX control which is being wrapped
 		'does expose this feature. We'll need to use reflection to get at the underlying
 		'ActiveX control and set the property that way.
-		Dim WB_FIXED As Boolean = True
 		Dim fInfo As FieldInfo = GetType(System.Windows.Controls.WebBrowser).GetField("_axIWebBrowser2", BindingFlags.Instance Or BindingFlags.NonPublic)
 		' If the private field is absent or the ActiveX control is not created yet, script errors
 		' are left as they are.
 		If fInfo IsNot Nothing Then
 			Dim obj As Object = fInfo.GetValue(Browser)
 			If obj IsNot Nothing Then
-				Dim Add As Object = obj.GetType().InvokeMember("Silent", BindingFlags.SetProperty, Nothing, obj, New Object() {WB_FIXED})
+				obj.GetType().InvokeMember("Silent", BindingFlags.SetProperty, Nothing, obj, New Object() {True})
 			End If
 		End If
 	End Sub

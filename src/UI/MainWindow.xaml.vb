@@ -55,7 +55,7 @@ Namespace UI
         Private Sub MainWindow_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
             Me.LoadStartModule(StartModule.Core)
             Me.UpdateTitle()
-            Dim result As IAsyncResult = System.Threading.Tasks.Task.Run(_LoadSubsAction).ContinueWith(Sub(t) _loadApplicationConfiguration())
+            System.Threading.Tasks.Task.Run(_LoadSubsAction).ContinueWith(Sub(t) _loadApplicationConfiguration())
 
         End Sub
 
@@ -64,8 +64,7 @@ Namespace UI
         End Sub
 
         Private Sub _loadApplicationConfiguration()
-            Dim loadAPiAction As Action = _loadTasks(0)
-            Dim result As Object = Me.Dispatcher.BeginInvoke(loadAPiAction)
+            Me.Dispatcher.BeginInvoke(_loadTasks(0))
         End Sub
 
         Public Sub UpdateTitle()
@@ -104,8 +103,8 @@ Namespace UI
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-        Private Sub UpdateTitle(ByVal param As String)
-            Dim result As Object = Me.Dispatcher.BeginInvoke(Sub() Me.Title = param, New Object() {})
+        Private Sub UpdateTitle(ByVal text As String)
+            Me.Dispatcher.BeginInvoke(Sub() Me.Title = text)
         End Sub
 #End Region
 
@@ -199,8 +198,7 @@ Namespace UI
                             End While
                             Dim data As Byte() = memStream.ToArray
                             Dim md5 As String = service.GetMD5(data)
-                            Dim r As Integer = String.Compare(service.GetFileMD5(info.attributes), md5, True)
-                            If r = 0 Then
+                            If String.Compare(service.GetFileMD5(info.attributes), md5, True) = 0 Then
                                 Dim path As String = String.Format("{0}{1}.zip", service.WkrPath, info.attributes.PackageId)
                                 If IsInsideFolder(service.WkrPath, path) Then
                                     Using stream As System.IO.FileStream = New System.IO.FileStream(path, System.IO.FileMode.Create, IO.FileAccess.ReadWrite)
@@ -215,7 +213,7 @@ Namespace UI
                             End If
                         End Using
                     Catch ex As Exception
-                        Dim r As MsgBoxResult = MsgBox(ex.ToString)
+                        MsgBox(ex.ToString)
                         Core.GetApp.GoWk()
                     End Try
                 Else
@@ -255,7 +253,7 @@ Namespace UI
                                                    RaiseEvent PropertyChanged(Me, A2.Workspace.PropertyChangedCachedEventArgs.Create(p))
                                                End Sub
 
-                Dim result As Object = Me.Dispatcher.BeginInvoke(act, New Object() {param})
+                Me.Dispatcher.BeginInvoke(act, New Object() {param})
             End If
         End Sub
 

@@ -40,7 +40,7 @@ Namespace UI.Watch
         Private Sub ShowWatches(model As RouteSearchWatch())
             ' The view models are materialized into an array. The count and item state come from
             ' it, so all three properties are raised.
-            _itemsSource = model.Select(New Func(Of RouteSearchWatch, WatchViewModel)(AddressOf CreateViewModel)).ToArray()
+            _itemsSource = model.Select(AddressOf CreateViewModel).ToArray()
 
             NotifyOfPropertyChange("ItemsSource")
             NotifyOfPropertyChange("HasItems")
@@ -52,9 +52,7 @@ Namespace UI.Watch
         End Sub
 
         Private Sub LoadQuery(param As Object)
-            Dim model = StartModule.Core.WatchInventory.GetQuery()
-
-            _watchTask.Result = model
+            _watchTask.Result = StartModule.Core.WatchInventory.GetQuery()
         End Sub
 
         Private Sub OnQueryCompleted()
@@ -76,9 +74,7 @@ Namespace UI.Watch
             ' it is shown through ShowWatches.
             Dim cityId = CStr(param)
 
-            Dim model = StartModule.Core.WatchInventory.GetQueryByCity(cityId)
-
-            _watchTask.Result = model
+            _watchTask.Result = StartModule.Core.WatchInventory.GetQueryByCity(cityId)
         End Sub
 
         Private Sub OnCityQueryCompleted()

@@ -13,7 +13,6 @@ Namespace UI.YellowPage
         Public Overrides Sub Load(model As Object)
             ' The list is built only while _model is Nothing.
             If _model Is Nothing Then
-                Dim watch As List(Of YellowPageViewModel)
                 Dim list = New List(Of YellowPageViewModel)
 
                 ' All entries share Core, Description and Address. Only Title varies, giving eight
@@ -31,10 +30,8 @@ Namespace UI.YellowPage
 
                 list.Add(New YellowPageViewModel With {.Core = StartModule.Core, .Title = "So Star HotepRental", .Description = "This is a test of Booking 001", .Address = "1, 34 Example Road"})
 
-                watch = list
-
                 ' The source is assigned before the notifications so bindings read the new list.
-                _itemsSource = watch
+                _itemsSource = list
 
                 NotifyOfPropertyChange("ItemsSource")
                 NotifyOfPropertyChange("HasItems")
