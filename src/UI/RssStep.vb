@@ -60,8 +60,6 @@ Namespace UI
             ' than Nothing.
             result = {}
 
-            Dim rssList As ObservableCollection(Of RssViewModel)
-
             If model.Items IsNot Nothing Then
                 If model.Items.Count > 0 Then
                     result = From item In model.Items Select CreateViewModel(item)
@@ -69,9 +67,7 @@ Namespace UI
             End If
 
             ' One view model is created per item.
-            rssList = New ObservableCollection(Of RssViewModel)(result)
-
-            Return rssList
+            Return New ObservableCollection(Of RssViewModel)(result)
         End Function
 
         Private Function CreateViewModel(item As RssModel) As RssViewModel
@@ -105,24 +101,23 @@ Namespace UI
         Private Sub OnSectionsLoaded()
             DoAfter(_rssTask.Result)
 
-            Dim commands As TXCommand
-            Dim newSection = _sectionTask.Result
+            Dim sections = _sectionTask.Result
 
             ' "Add new rss page" always comes first, followed by the sections in SortOrder.
             ' Commands are appended each time this runs.
-            commands = MakeAdCommand("Add new rss page", AddressOf LoadSection)
-            commands.Owner = Owner
-            commands.CType = CommandType
-            _listCommands.Add(commands)
+            Dim command = MakeAdCommand("Add new rss page", AddressOf LoadSection)
+            command.Owner = Owner
+            command.CType = CommandType
+            _listCommands.Add(command)
 
-            If newSection.HasItems Then
-                Dim filterSections = From section In newSection.Items Order By section.SortOrder Select section
+            If sections.HasItems Then
+                Dim sortedSections = From section In sections.Items Order By section.SortOrder Select section
 
-                For Each section In filterSections
-                    Dim command2 = MakeAdCommand(section.Name, AddressOf LoadSection)
-                    command2.Owner = Owner
-                    command2.CType = section.Type_
-                    _listCommands.Add(command2)
+                For Each section In sortedSections
+                    Dim sectionCommand = MakeAdCommand(section.Name, AddressOf LoadSection)
+                    sectionCommand.Owner = Owner
+                    sectionCommand.CType = section.Type_
+                    _listCommands.Add(sectionCommand)
                 Next
             End If
 
@@ -144,9 +139,7 @@ Namespace UI
         End Sub
 
         Private Sub LoadRss(param As Object)
-            Dim model = _getRssList(_sectionKey, CUInt(DataPager.CurrentPage), CUInt(DataPager.PageSize))
-
-            _rssTask.Result = model
+            _rssTask.Result = _getRssList(_sectionKey, CUInt(DataPager.CurrentPage), CUInt(DataPager.PageSize))
         End Sub
 
         Private Sub OnRssLoaded()
