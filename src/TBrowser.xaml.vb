@@ -12,7 +12,6 @@ Partial Public Class TBrowser
 	''' <summary>
 	''' Changes to this property call OnLocationUrlChanged, which navigates to the URL once the
 	''' control is loaded; it navigates on Loaded too, and when the data context raises "LocationUrl".
-	''' With no URL the page shown stays.
 	''' </summary>
 	Public Shared ReadOnly LocationUrlProperty As DependencyProperty = DependencyProperty.Register(PName.LocationUrlProperty, GetType(String), GetType(TBrowser), New PropertyMetadata(New PropertyChangedCallback(AddressOf OnLocationUrlChanged)))
 	Public Property LocationUrl() As String
@@ -29,7 +28,7 @@ Partial Public Class TBrowser
 	End Sub
 
 	Protected Overridable Sub OnLocationUrlChanged(ByVal e As DependencyPropertyChangedEventArgs)
-		If Me.IsLoaded AndAlso Not String.IsNullOrEmpty(CStr(e.NewValue)) Then Browser.Navigate(CStr(e.NewValue))
+		If Me.IsLoaded Then NavigateTo(CStr(e.NewValue))
 	End Sub
 
 	Private WithEvents _htmlDoc As HTMLDocument
@@ -78,8 +77,8 @@ Partial Public Class TBrowser
 	''' property, not from the sender.
 	''' </summary>
 	Private Sub _PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-		If String.Equals(e.PropertyName, "LocationUrl", StringComparison.Ordinal) AndAlso Not String.IsNullOrEmpty(Me.LocationUrl) Then
-			Browser.Navigate(Me.LocationUrl)
+		If String.Equals(e.PropertyName, "LocationUrl", StringComparison.Ordinal) Then
+			NavigateTo(Me.LocationUrl)
 		End If
 	End Sub
 
@@ -88,7 +87,12 @@ Partial Public Class TBrowser
 	''' the tree.
 	''' </summary>
 	Private Sub TBrowser_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
-		If Not String.IsNullOrEmpty(Me.LocationUrl) Then Browser.Navigate(Me.LocationUrl)
+		NavigateTo(Me.LocationUrl)
+	End Sub
+
+	''' <summary>With no URL the page shown stays.</summary>
+	Private Sub NavigateTo(url As String)
+		If Not String.IsNullOrEmpty(url) Then Browser.Navigate(url)
 	End Sub
 
 	Private Sub wb_Navigating(sender As Object, e As System.Windows.Navigation.NavigatingCancelEventArgs) Handles Browser.Navigating
